@@ -243,14 +243,14 @@ Imports System.Drawing
 
     Public ReadOnly Property picTarFullName() As String
         Get
-            ' VB strings have no escape sequences, so the separator is two backslash characters.
+            ' The separator is the platform's directory separator (a backslash on Windows).
             ' Trim strips only the ends of the whole path.
-            Return Trim(picTarPath & "\\" & picTarFileName & "." & picTarFileClass)
+            Return Trim(picTarPath & IO.Path.DirectorySeparatorChar & picTarFileName & "." & picTarFileClass)
         End Get
     End Property
     Public ReadOnly Property picSrcFullName() As String
         Get
-            Return Trim(picSrcPath & "\\" & picSrcFileName & "." & picSrcFileClass)
+            Return Trim(picSrcPath & IO.Path.DirectorySeparatorChar & picSrcFileName & "." & picSrcFileClass)
         End Get
     End Property
 
