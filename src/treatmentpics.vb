@@ -256,8 +256,9 @@ Imports System.Drawing
 
     Public Sub picSave()
         Dim pic As New Bitmap(picSrcFullName)
-        ' Changes only the DPI metadata, not the pixel dimensions.
-        pic.SetResolution(SpicDpiWidth, SpicDpiHeight)
+        ' Changes only the DPI metadata, not the pixel dimensions. A DPI that was never set keeps
+        ' the source picture's own.
+        pic.SetResolution(If(SpicDpiWidth > 0, SpicDpiWidth, pic.HorizontalResolution), If(SpicDpiHeight > 0, SpicDpiHeight, pic.VerticalResolution))
         ' Only these exact extension strings write a file. Any other value saves nothing and
         ' raises no error.
         Select Case SpicTarFileClass
@@ -299,7 +300,9 @@ Imports System.Drawing
         If picTextFontStrikethru Then fstyle = fstyle Or FontStyle.Strikeout
 
         ' Builds a styled copy, because a Font's style cannot be changed after creation.
-        textFont = New Font(textFont, fstyle)
+        Dim styledFont As New Font(textFont, fstyle)
+        textFont.Dispose()
+        textFont = styledFont
 
         ' Image.FromFile keeps the file locked until disposed. The picture is copied into a new
         ' bitmap so the lock can be released before overwriting the same path.
@@ -309,6 +312,9 @@ Imports System.Drawing
         g.DrawImage(drawphoto, New Rectangle(0, 0, drawphoto.Width, drawphoto.Height))
 
         g.DrawString(SpicText, textFont, brush, picTextpaddingLeft, picTextpaddingTop)
+        g.Dispose()
+        brush.Dispose()
+        textFont.Dispose()
 
         ' Must come before the Save below, which writes to the file this image was loaded from.
         drawphoto.Dispose()
@@ -371,10 +377,11 @@ Imports System.Drawing
 
         bitmapG.DrawImage(srcImgFull, New Rectangle(0, 0, outWidth, outHeight), New Rectangle(x, y, sourceWidth, sourceHeight), GraphicsUnit.Pixel)
 
+        ' Releases the source file's lock first, so the target may be the source itself.
+        srcImgFull.Dispose()
         ' Always JPEG, whatever SpicTarFileClass says.
         returnBitmap.Save(picTarFullName, ImageFormat.Jpeg)
 
-        srcImgFull.Dispose()
         returnBitmap.Dispose()
         bitmapG.Dispose()
     End Sub

@@ -26,6 +26,14 @@ Public Class treatmentpicsTests
 
     <Fact>
     Public Sub PicSaveWritesTheFormatThatTheTargetTypeNames()
+        ' A new process starts with both DPI fields at 0, which no setter gives back.
+        For Each field In {"dpiwidth", "dpiHeight"}
+            GetType(treatmentpics).GetField(field, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, 0)
+        Next
+        pics.SpicTarFileName = "nodpi"
+        pics.SpicTarFileClass = "png"
+        pics.picSave()
+        Assert.True(File.Exists(Path.Combine(dir, "nodpi.png")))
         pics.SpicDpiWidth = 300
         pics.SpicDpiHeight = 150
         pics.SpicTarFileName = "out"
